@@ -49,10 +49,10 @@ Public Class Form1
             End If
 
             Label1.Text = "Stage 5"
-            Rename("fsacars_update.exe", "fsacars.exe")
+            Rename("fsacars_update.exe", "fsACARS.exe")
 
             Label1.Text = "Stage 6"
-            Process.Start("fsacars.exe")
+            Process.Start("fsACARS.exe")
 
             Label1.Text = "Stage 7"
         End If
