@@ -7,7 +7,7 @@ Public Class Form1
 
         Try
             WC.Credentials = New NetworkCredential("FTP_USER_PLACEHOLDER", "FTP_PASSWORD_PLACEHOLDER")
-            WC.DownloadFile(New Uri("ftp://downloads.example/fsACARS.exe"), "fsacars_update.exe")
+            WC.DownloadFile(New Uri(My.Settings.UpdateUrl), "fsacars_update.exe")
         Catch ex As Exception
             MsgBox(ex.Message)
             Exit Sub
