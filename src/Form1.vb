@@ -44,6 +44,7 @@ Public Class Form1
                 Try
                     My.Computer.FileSystem.DeleteFile("fsACARS.exe")
                 Catch ex As Exception
+                    MsgBox(ex.Message)
                     CloseMe()
                 End Try
             End If

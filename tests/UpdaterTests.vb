@@ -21,14 +21,16 @@ Public Class UpdaterTests
         Return Process.Start(New ProcessStartInfo(file, args) With {.WorkingDirectory = dir, .UseShellExecute = False})
     End Function
 
-    ' The server holds the new build only when served; the old client is a native program under the client's exe name.
-    Private Sub RunUpdater(served As Boolean)
+    ' The server holds the new build only when served; the old client is a native program under the client's exe name,
+    ' which, when locked, can't be deleted.
+    Private Sub RunUpdater(served As Boolean, Optional locked As Boolean = False)
         If served Then File.Copy(NewBuild, Path.Combine(Root, "fsACARS.exe"))
         Server = Start(Path.Combine(Bin, "../../../../stubs/ftp-server"), Root, Root)
         File.Copy(Path.Combine(Bin, "fsacarsUpdater.exe"), Path.Combine(Client, "fsacarsUpdater.exe"))
         File.WriteAllText(Path.Combine(Client, "fsacarsUpdater.exe.config"),
             File.ReadAllText(Path.Combine(Bin, "fsacarsUpdater.exe.config")).Replace("ftp://downloads.example/", "ftp://127.0.0.1:2121/"))
         File.Copy("/bin/sleep", ClientExe)
+        If locked Then Start("chattr", "+i fsACARS.exe", Client).WaitForExit()
         Old = Start(ClientExe, "600", Client)
         For i = 1 To 100
             Try
@@ -66,10 +68,18 @@ Public Class UpdaterTests
         Assert.Equal(File.ReadAllBytes("/bin/sleep"), File.ReadAllBytes(ClientExe))
     End Sub
 
+    <Fact>
+    Public Sub FailedDeleteIsReported()
+        RunUpdater(True, True)
+        Assert.False(Updater.WaitForExit(10000))
+        Assert.True(Old.HasExited)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each p In {Server, Old, Updater}
             If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill()
         Next
+        Start("chattr", "-i fsACARS.exe", Client).WaitForExit()
         Directory.Delete(Client, True)
         Directory.Delete(Root, True)
     End Sub
