@@ -3,7 +3,6 @@ Imports System.Net
 Public Class Form1
     Private Sub Updater()
         Dim WC As New WebClient
-        Dim PROC() As Process
 
         Try
             WC.Credentials = New NetworkCredential("FTP_USER_PLACEHOLDER", "FTP_PASSWORD_PLACEHOLDER")
@@ -22,20 +21,17 @@ Public Class Form1
 
         If My.Computer.FileSystem.FileExists("fsacars_update.exe") Then
             Label1.Text = "Stage 2"
-            PROC = Process.GetProcessesByName("fsACARS")
 
-            For Each PR As Process In PROC
+            For Each PR As Process In Process.GetProcessesByName("fsACARS")
                 PR.Kill()
             Next
 
             'Wait for 3 seconds
             Label1.Text = "Stage 3"
             Dim T1 As Date = Now
-            Dim T2 As Date
 
             Do
-                T2 = Now
-                If DateDiff(DateInterval.Second, T1, T2) >= 3 Then Exit Do
+                If DateDiff(DateInterval.Second, T1, Now) >= 3 Then Exit Do
                 Label1.Text += "."
             Loop
 
@@ -65,8 +61,7 @@ Public Class Form1
     End Sub
 
     Private Sub CloseMe()
-        Dim PRC() As Process = Process.GetProcessesByName("fsacarsUpdater")
-        For Each PI As Process In PRC
+        For Each PI As Process In Process.GetProcessesByName("fsacarsUpdater")
             PI.Kill()
         Next
 
